@@ -1,0 +1,273 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+
+''' <summary>
+''' Same batching and flow as AddressValidationService, but against the ZipCodeLookup API. Zip5 and
+''' Zip4 come only from the response.
+''' </summary>
+Friend Class ZipCodeLookupService
+	
+	''' <summary>
+	''' Used when DLLValidationFlag is True, and the production string otherwise.
+	''' </summary>
+	Private Const USPS_DLL_ZIPLOOKUP_STRING As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=ZipCodeLookup&XML="
+	Private Const USPS_ZIPLOOKUP_STRING As String = "http://production.shippingapis.com/ShippingAPI.dll?API=ZipCodeLookup&XML="
+	''' <summary>
+	''' At most five records are sent and later ones are dropped.
+	''' </summary>
+	Private Const MAX_REQUEST_COUNT As Integer = 5
+	
+	''' <summary>
+	''' Only the five request fields are echoed, because a lookup record carries no zip. Zip fields
+	''' stay as the new detail set them.
+	''' </summary>
+	Private Sub BuildErrorResponse(ByVal CityStateLookupTransaction As ResponseState, ByRef CityStateLookupResponse As USPSZipCodeLookupResponse, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord)
+		
+		CityStateLookupResponse = New USPSZipCodeLookupResponse
+		CityStateLookupResponse.ErrorMessage = CityStateLookupTransaction.TransactionErrorMessage
+		If UBound(CityStateLookupRequestArray) <> -1 Then
+			
+			ReDim CityStateLookupResponse.Details(UBound(CityStateLookupRequestArray))
+			
+			For LoopIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
+				CityStateLookupResponse.Details(LoopIndex) = New ZipCodeLookupDetail
+				CityStateLookupResponse.Details(LoopIndex).Address.City = CityStateLookupRequestArray(LoopIndex).City
+				CityStateLookupResponse.Details(LoopIndex).Address.Company = CityStateLookupRequestArray(LoopIndex).Company
+				CityStateLookupResponse.Details(LoopIndex).Address.State = CityStateLookupRequestArray(LoopIndex).State
+				CityStateLookupResponse.Details(LoopIndex).Address.StreetAddress = CityStateLookupRequestArray(LoopIndex).StreetAddress
+				CityStateLookupResponse.Details(LoopIndex).Address.SuiteOrApartment = CityStateLookupRequestArray(LoopIndex).SuiteOrApartment
+				CityStateLookupResponse.Details(LoopIndex).ProcessedSuccessfully = False
+			Next
+		End If
+		
+	End Sub
+	' build the transaction document
+	Private Sub BuildRequestDocument(ByVal CityStateLookupTransaction As ResponseState, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord, ByVal USPSLicense As UspsCredentials, ByRef DLLValidationFlag As Boolean)
+		
+		
+		If DLLValidationFlag Then
+			CityStateLookupTransaction.ResponseBuffer.Append(USPS_DLL_ZIPLOOKUP_STRING)
+		Else
+			CityStateLookupTransaction.ResponseBuffer.Append(USPS_ZIPLOOKUP_STRING)
+		End If
+		' No Zip5 or Zip4 elements are sent, unlike the Verify request. Address IDs are request
+		' indexes, so invalid slots leave gaps.
+		CityStateLookupTransaction.ResponseBuffer.Append("<ZipCodeLookupRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
+		
+		For AddressIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
+			If CityStateLookupRequestArray(AddressIndex).ValidityFlag Then
+				CityStateLookupTransaction.ResponseBuffer.Append("<Address ID=""" & AddressIndex & """>")
+				CityStateLookupTransaction.ResponseBuffer.Append("<FirmName>" & CityStateLookupRequestArray(AddressIndex).Company & "</FirmName>")
+				CityStateLookupTransaction.ResponseBuffer.Append("<Address1>" & CityStateLookupRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
+				CityStateLookupTransaction.ResponseBuffer.Append("<Address2>" & CityStateLookupRequestArray(AddressIndex).StreetAddress & "</Address2>")
+				CityStateLookupTransaction.ResponseBuffer.Append("<City>" & CityStateLookupRequestArray(AddressIndex).City & "</City>")
+				CityStateLookupTransaction.ResponseBuffer.Append("<State>" & CityStateLookupRequestArray(AddressIndex).State & "</State>")
+				CityStateLookupTransaction.ResponseBuffer.Append("</Address>")
+			End If
+		Next
+		
+		CityStateLookupTransaction.ResponseBuffer.Append("</ZipCodeLookupRequest>")
+		
+	End Sub
+	
+	''' <summary>
+	''' Same contract as the Verify version. It caps the array at five slots and puts a
+	''' flagged-invalid placeholder in any slot that is Nothing or incomplete. It replaces the
+	''' caller's array through ByRef and returns False only when no slot is valid, including when
+	''' the array is empty.
+	''' </summary>
+	Private Function BuildAddressSubsetArray(ByRef ZipCodeLookupRequestArray() As ZipCodeLookupRecord) As Boolean
+		
+		
+		Dim ZipCodeLookupRequestSubsetArray() As ZipCodeLookupRecord
+		Dim AddressIndex As Integer
+		Dim InvalidAddressCount As Integer
+		
+		InvalidAddressCount = 0
+		
+		If UBound(ZipCodeLookupRequestArray) > (MAX_REQUEST_COUNT - 1) Then
+			ReDim ZipCodeLookupRequestSubsetArray(MAX_REQUEST_COUNT - 1)
+		Else
+			ReDim ZipCodeLookupRequestSubsetArray(UBound(ZipCodeLookupRequestArray))
+		End If
+		
+		For AddressIndex = 0 To (UBound(ZipCodeLookupRequestSubsetArray))
+			If (IsNothing(ZipCodeLookupRequestArray(AddressIndex)) OrElse Not (ZipCodeLookupRequestArray(AddressIndex).IsAddressComplete)) Then
+				ZipCodeLookupRequestSubsetArray(AddressIndex) = New ZipCodeLookupRecord
+				ZipCodeLookupRequestSubsetArray(AddressIndex).ValidityFlag = False
+				InvalidAddressCount = InvalidAddressCount + 1
+			Else
+				
+				' Normalize runs on the clone, not on the caller's record object.
+				ZipCodeLookupRequestSubsetArray(AddressIndex) = ZipCodeLookupRequestArray(AddressIndex).Clone
+				ZipCodeLookupRequestSubsetArray(AddressIndex).Normalize()
+				ZipCodeLookupRequestSubsetArray(AddressIndex).ValidityFlag = True
+			End If
+		Next
+		
+		ZipCodeLookupRequestArray = ZipCodeLookupRequestSubsetArray
+		' Example: 5 slots, all incomplete, gives 5 <> 5, which is False, so nothing is sent.
+		Return (InvalidAddressCount <> UBound(ZipCodeLookupRequestSubsetArray) + 1)
+		
+	End Function
+	
+	Private Function ValidateRequest(ByRef ZipCodeLookupRequestArray() As ZipCodeLookupRecord) As Boolean
+		
+		If IsNothing(ZipCodeLookupRequestArray) Then
+			ReDim ZipCodeLookupRequestArray(-1)
+			Return False
+		End If
+		
+		Return BuildAddressSubsetArray(ZipCodeLookupRequestArray)
+		
+	End Function
+	
+	''' <summary>
+	''' Checks run in order: expiry, records, user ID, unlock. The result variable is assigned by
+	''' whichever builder it is passed to.
+	''' </summary>
+	Friend Function Lookup(ByVal USPSLicense As UspsCredentials, ByRef ZipCodeLookupRequestArray() As ZipCodeLookupRecord, ByVal SessionObject As UnlockManager, ByVal DLLValidationFlag As Boolean) As USPSZipCodeLookupResponse
+		
+		Dim ZipCodeLookupTransaction As New ResponseState
+		
+		SessionObject.CheckExpiry()
+		
+		If Not ValidateRequest(ZipCodeLookupRequestArray) Then
+			ZipCodeLookupTransaction.IsError = True
+			ZipCodeLookupTransaction.TransactionErrorMessage = "INVALID ADDRESS RECORD(S) DETECTED"
+		Else
+			
+			If Not USPSLicense.ValidateUserId(ZipCodeLookupTransaction.TransactionErrorMessage) Then
+				ZipCodeLookupTransaction.IsError = True
+			ElseIf Not SessionObject.IsDLLUnlocked Then
+				ZipCodeLookupTransaction.IsError = True
+				ZipCodeLookupTransaction.TransactionErrorMessage = "DLL HAS NOT BEEN UNLOCKED"
+			Else
+				BuildRequestDocument(ZipCodeLookupTransaction, ZipCodeLookupRequestArray, USPSLicense, DLLValidationFlag)
+				ShippingHelpers.SendUspsRequest(ZipCodeLookupTransaction)
+				CheckUSPSError(ZipCodeLookupTransaction)
+				BuildCityStateResponse(ZipCodeLookupTransaction, Lookup, ZipCodeLookupRequestArray)
+			End If
+		End If
+		
+		' Also catches a parse failure flagged inside BuildCityStateResponse, in which case the
+		' partly built response is replaced.
+		If ZipCodeLookupTransaction.IsError Then
+			BuildErrorResponse(ZipCodeLookupTransaction, Lookup, ZipCodeLookupRequestArray)
+		Else
+			
+			Lookup.Successful = True
+		End If
+		
+		Lookup.RequestXml = ZipCodeLookupTransaction.ResponseBuffer.ToString
+		Lookup.ResponseXml = ZipCodeLookupTransaction.XMLResponse.OuterXml
+		
+	End Function
+	''' <summary>
+	''' Walks response Address nodes in order, advancing only for valid slots, so it relies on USPS
+	''' returning them in request order. Unlike address verification, there is no alteration check.
+	''' </summary>
+	Private Sub BuildCityStateResponse(ByVal CityStateLookupTransaction As ResponseState, ByRef CityStateLookupResponse As USPSZipCodeLookupResponse, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord)
+		
+		
+		Dim USPSAddressArray As Xml.XmlNodeList
+		Dim USPSAddressNode As Xml.XmlNode
+		
+		Dim USPSAddressArrayIndex As Integer = 0
+		
+		If Not CityStateLookupTransaction.IsError Then
+			
+			Try
+				CityStateLookupResponse = New USPSZipCodeLookupResponse
+				ReDim CityStateLookupResponse.Details(UBound(CityStateLookupRequestArray))
+				USPSAddressArray = CityStateLookupTransaction.XMLResponse.SelectNodes("//ZipCodeLookupResponse/Address")
+				
+				For USPSAddressIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
+					CityStateLookupResponse.Details(USPSAddressIndex) = New ZipCodeLookupDetail
+					If Not (CityStateLookupRequestArray(USPSAddressIndex).ValidityFlag) Then
+						CityStateLookupResponse.Details(USPSAddressIndex).ErrorMessage = "INVALID ADDRESS INFORMATION"
+						CityStateLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
+					Else
+						
+						USPSAddressNode = USPSAddressArray(USPSAddressArrayIndex)
+						USPSAddressArrayIndex = USPSAddressArrayIndex + 1
+						
+						' if there is an error -- grab the error -- keep the requested address -- continue
+						If USPSAddressNode.SelectNodes("./Error/Description").Count <> 0 Then
+							CityStateLookupResponse.Details(USPSAddressIndex).ErrorMessage = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Error/Description").InnerText)
+							CityStateLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
+							CityStateLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).City)
+							CityStateLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).Company)
+							CityStateLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).State)
+							CityStateLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).StreetAddress)
+							CityStateLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).SuiteOrApartment)
+						Else
+							
+							If USPSAddressNode.SelectNodes("./FirmName").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./FirmName").InnerText)
+							End If
+							
+							If USPSAddressNode.SelectNodes("./Address1").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address1").InnerText)
+							End If
+							
+							If USPSAddressNode.SelectNodes("./Address2").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address2").InnerText)
+							End If
+							
+							If USPSAddressNode.SelectNodes("./City").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./City").InnerText)
+							End If
+							
+							If USPSAddressNode.SelectNodes("./State").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./State").InnerText)
+							End If
+							
+							' Zip codes are copied without UnescapeXml.
+							If USPSAddressNode.SelectNodes("./Zip5").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.Zip5 = USPSAddressNode.SelectSingleNode("./Zip5").InnerText
+							End If
+							
+							If USPSAddressNode.SelectNodes("./Zip4").Count <> 0 Then
+								CityStateLookupResponse.Details(USPSAddressIndex).Address.Zip4 = USPSAddressNode.SelectSingleNode("./Zip4").InnerText
+							End If
+						End If
+						
+					End If
+				Next
+				
+			Catch CityStateLookupException As Exception
+				
+				' Any exception while reading, such as a missing node, fails the whole transaction
+				' rather than one address.
+				CityStateLookupTransaction.IsError = True
+				CityStateLookupTransaction.TransactionErrorMessage = "ERROR EXTRACTING RESPONSE FROM USPS"
+				
+			End Try
+			
+		End If
+		
+	End Sub
+	
+	''' <summary>
+	''' Looks for an Error element at the document root. Per-address errors are handled in
+	''' BuildCityStateResponse. Skipped if sending already failed.
+	''' </summary>
+	Private Sub CheckUSPSError(ByVal USPSTransaction As ResponseState)
+		
+		If Not USPSTransaction.IsError Then
+			If USPSTransaction.XMLResponse.SelectNodes("./Error").Count <> 0 Then
+				USPSTransaction.IsError = True
+				If USPSTransaction.XMLResponse.SelectNodes("./Error/Description").Count = 0 Then
+					USPSTransaction.TransactionErrorMessage = "THERE WAS AN ERROR, BUT NO DESCRIPTION CAN BE FOUND"
+				Else
+					USPSTransaction.TransactionErrorMessage = USPSTransaction.XMLResponse.SelectSingleNode("./Error/Description").InnerText
+				End If
+				
+			End If
+		End If
+		
+	End Sub
+	
+End Class
