@@ -12,7 +12,7 @@ Friend Class ZipCodeLookupService
 	''' Used when DLLValidationFlag is True, and the production string otherwise.
 	''' </summary>
 	Private Const USPS_DLL_ZIPLOOKUP_STRING As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=ZipCodeLookup&XML="
-	Private Const USPS_ZIPLOOKUP_STRING As String = "http://production.shippingapis.com/ShippingAPI.dll?API=ZipCodeLookup&XML="
+	Private Const USPS_ZIPLOOKUP_STRING As String = "https://production.shippingapis.com/ShippingAPI.dll?API=ZipCodeLookup&XML="
 	''' <summary>
 	''' At most five records are sent and later ones are dropped.
 	''' </summary>

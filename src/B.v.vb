@@ -13,7 +13,7 @@ Friend Class AddressValidationService
 	''' becomes part of the stored request text.
 	''' </summary>
 	Private Const USPS_DLL_VERIFY_STRING As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=Verify&XML="
-	Private Const USPS_VERIFY_STRING As String = "http://production.shippingapis.com/ShippingAPI.dll?API=Verify&XML="
+	Private Const USPS_VERIFY_STRING As String = "https://production.shippingapis.com/ShippingAPI.dll?API=Verify&XML="
 	''' <summary>
 	''' Records past index MAX_REQUEST_COUNT - 1 are dropped before sending. With 7 records, only
 	''' indexes 0 to 4 are checked and sent.

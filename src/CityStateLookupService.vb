@@ -11,7 +11,7 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
 
 #Region "Private constants"
     Const US_CITY_STATE_LOOKUP_TEST_URL As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=CityStateLookup&XML="
-    Const US_CITY_STATE_LOOKUP_PRODUCTION_URL As String = "http://production.shippingapis.com/ShippingAPI.dll?API=CityStateLookup&XML="
+    Const US_CITY_STATE_LOOKUP_PRODUCTION_URL As String = "https://production.shippingapis.com/ShippingAPI.dll?API=CityStateLookup&XML="
     ''' <summary>
     ''' Maximum number of ZIP codes sent in one request. ForceZipCodeArrayToMaxSize cuts longer
     ''' arrays to this size.
@@ -286,10 +286,13 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
 
         For iCount As Integer = 0 To sArrayOfZip.Length - 1
 
-            ' The ID attribute is the entry's position in the submitted array.
-            wa.ResponseBuffer.Append("<ZipCode ID=""" & CStr(iCount) & """>")
-            wa.ResponseBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
-            wa.ResponseBuffer.Append("</ZipCode>")
+            ' The ID attribute is the entry's position in the submitted array. Empty entries are
+            ' left out, as ProcessXMLCityStateLookup gives them no response node.
+            If sArrayOfZip(iCount) <> "" Then
+                wa.ResponseBuffer.Append("<ZipCode ID=""" & CStr(iCount) & """>")
+                wa.ResponseBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
+                wa.ResponseBuffer.Append("</ZipCode>")
+            End If
 
         Next
 

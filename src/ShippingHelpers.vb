@@ -197,11 +197,15 @@ Module ShippingHelpers
                 'response stream to it
 
                 XMLSR = New StreamReader(httpWR.GetResponse.GetResponseStream)
-                ' With no resolver, LoadXml will not fetch external DTDs or entities named in the
-                ' reply. This must be set before LoadXml runs.
-                wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
-                wrCurrentTransaction.XMLResponse.LoadXml(XMLSR.ReadToEnd)
-                XMLSR.Close()
+                Try
+                    ' With no resolver, LoadXml will not fetch external DTDs or entities named in the
+                    ' reply. This must be set before LoadXml runs.
+                    wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
+                    wrCurrentTransaction.XMLResponse.LoadXml(XMLSR.ReadToEnd)
+                Finally
+                    ' Closing the reader also closes the response, so the connection is released.
+                    XMLSR.Close()
+                End Try
 
             Catch ex As Exception
 
@@ -244,7 +248,7 @@ Module ShippingHelpers
 
                 '---set the length of the message
                 'body that will be sent           
-                httpWR.ContentLength = wrCurrentTransaction.ResponseBuffer.ToString.Length
+                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.ResponseBuffer.ToString)
                 httpWR.ContentType = "application/x-www-form-urlencoded"
 
                 '---set proxy settings
@@ -273,15 +277,21 @@ Module ShippingHelpers
                 'stream
                 SW = New StreamWriter(httpWR.GetRequestStream)
                 ' The writer must be closed before GetResponse so the whole body is sent first.
-                SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
-                SW.Close()
+                Try
+                    SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
+                Finally
+                    SW.Close()
+                End Try
 
                 '---create new stream object and pass WebRequest's
                 'response stream to it
                 SR = New StreamReader(httpWR.GetResponse.GetResponseStream)
-                wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
-                wrCurrentTransaction.XMLResponse.LoadXml(SR.ReadToEnd)
-                SR.Close()
+                Try
+                    wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
+                    wrCurrentTransaction.XMLResponse.LoadXml(SR.ReadToEnd)
+                Finally
+                    SR.Close()
+                End Try
 
 
             Catch ex As Exception
@@ -321,7 +331,7 @@ Module ShippingHelpers
 
                 '---set the length of the message
                 'body that will be sent           
-                httpWR.ContentLength = wrCurrentTransaction.ResponseBuffer.ToString.Length
+                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.ResponseBuffer.ToString)
                 httpWR.ContentType = "application/x-www-form-urlencoded"
 
                 '---set proxy settings
@@ -349,15 +359,21 @@ Module ShippingHelpers
                 '---write the body to be sent to the
                 'stream
                 SW = New StreamWriter(httpWR.GetRequestStream)
-                SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
-                SW.Close()
+                Try
+                    SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
+                Finally
+                    SW.Close()
+                End Try
 
                 '---create new stream object and pass WebRequest's
                 'response stream to it
                 SR = New StreamReader(httpWR.GetResponse.GetResponseStream)
-                wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
-                wrCurrentTransaction.XMLResponse.LoadXml(SR.ReadToEnd)
-                SR.Close()
+                Try
+                    wrCurrentTransaction.XMLResponse.XmlResolver = Nothing
+                    wrCurrentTransaction.XMLResponse.LoadXml(SR.ReadToEnd)
+                Finally
+                    SR.Close()
+                End Try
 
 
             Catch ex As Exception
@@ -397,11 +413,12 @@ Module ShippingHelpers
     Friend Function UnescapeXml(ByVal sXML As String) As String
 
         If IsNothing(sXML) Then Return ""
-        sXML = sXML.Replace("&amp;", "&")
         sXML = sXML.Replace("&lt;", "<")
         sXML = sXML.Replace("&gt;", ">")
         sXML = sXML.Replace("&apos;", "'")
         sXML = sXML.Replace("&quot;", """")
+        ' & must be restored last, so that "&amp;lt;" comes back as "&lt;" and not as "<".
+        sXML = sXML.Replace("&amp;", "&")
 
         Return sXML
 
