@@ -22,52 +22,52 @@ Friend Class ZipCodeLookupService
 	''' Only the five request fields are echoed, because a lookup record carries no zip. Zip fields
 	''' stay as the new detail set them.
 	''' </summary>
-	Private Sub BuildErrorResponse(ByVal CityStateLookupTransaction As ResponseState, ByRef CityStateLookupResponse As USPSZipCodeLookupResponse, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord)
+	Private Sub BuildErrorResponse(ByVal ZipCodeLookupTransaction As ResponseState, ByRef ZipCodeLookupResponse As USPSZipCodeLookupResponse, ByVal ZipCodeLookupRequestArray() As ZipCodeLookupRecord)
 		
-		CityStateLookupResponse = New USPSZipCodeLookupResponse
-		CityStateLookupResponse.ErrorMessage = CityStateLookupTransaction.TransactionErrorMessage
-		If UBound(CityStateLookupRequestArray) <> -1 Then
+		ZipCodeLookupResponse = New USPSZipCodeLookupResponse
+		ZipCodeLookupResponse.ErrorMessage = ZipCodeLookupTransaction.TransactionErrorMessage
+		If UBound(ZipCodeLookupRequestArray) <> -1 Then
 			
-			ReDim CityStateLookupResponse.Details(UBound(CityStateLookupRequestArray))
+			ReDim ZipCodeLookupResponse.Details(UBound(ZipCodeLookupRequestArray))
 			
-			For LoopIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
-				CityStateLookupResponse.Details(LoopIndex) = New ZipCodeLookupDetail
-				CityStateLookupResponse.Details(LoopIndex).Address.City = CityStateLookupRequestArray(LoopIndex).City
-				CityStateLookupResponse.Details(LoopIndex).Address.Company = CityStateLookupRequestArray(LoopIndex).Company
-				CityStateLookupResponse.Details(LoopIndex).Address.State = CityStateLookupRequestArray(LoopIndex).State
-				CityStateLookupResponse.Details(LoopIndex).Address.StreetAddress = CityStateLookupRequestArray(LoopIndex).StreetAddress
-				CityStateLookupResponse.Details(LoopIndex).Address.SuiteOrApartment = CityStateLookupRequestArray(LoopIndex).SuiteOrApartment
-				CityStateLookupResponse.Details(LoopIndex).ProcessedSuccessfully = False
+			For LoopIndex As Integer = 0 To UBound(ZipCodeLookupRequestArray)
+				ZipCodeLookupResponse.Details(LoopIndex) = New ZipCodeLookupDetail
+				ZipCodeLookupResponse.Details(LoopIndex).Address.City = ZipCodeLookupRequestArray(LoopIndex).City
+				ZipCodeLookupResponse.Details(LoopIndex).Address.Company = ZipCodeLookupRequestArray(LoopIndex).Company
+				ZipCodeLookupResponse.Details(LoopIndex).Address.State = ZipCodeLookupRequestArray(LoopIndex).State
+				ZipCodeLookupResponse.Details(LoopIndex).Address.StreetAddress = ZipCodeLookupRequestArray(LoopIndex).StreetAddress
+				ZipCodeLookupResponse.Details(LoopIndex).Address.SuiteOrApartment = ZipCodeLookupRequestArray(LoopIndex).SuiteOrApartment
+				ZipCodeLookupResponse.Details(LoopIndex).ProcessedSuccessfully = False
 			Next
 		End If
 		
 	End Sub
 	' build the transaction document
-	Private Sub BuildRequestDocument(ByVal CityStateLookupTransaction As ResponseState, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord, ByVal USPSLicense As UspsCredentials, ByRef DLLValidationFlag As Boolean)
+	Private Sub BuildRequestDocument(ByVal ZipCodeLookupTransaction As ResponseState, ByVal ZipCodeLookupRequestArray() As ZipCodeLookupRecord, ByVal USPSLicense As UspsCredentials, ByRef DLLValidationFlag As Boolean)
 		
 		
 		If DLLValidationFlag Then
-			CityStateLookupTransaction.ResponseBuffer.Append(USPS_DLL_ZIPLOOKUP_STRING)
+			ZipCodeLookupTransaction.ResponseBuffer.Append(USPS_DLL_ZIPLOOKUP_STRING)
 		Else
-			CityStateLookupTransaction.ResponseBuffer.Append(USPS_ZIPLOOKUP_STRING)
+			ZipCodeLookupTransaction.ResponseBuffer.Append(USPS_ZIPLOOKUP_STRING)
 		End If
 		' No Zip5 or Zip4 elements are sent, unlike the Verify request. Address IDs are request
 		' indexes, so invalid slots leave gaps.
-		CityStateLookupTransaction.ResponseBuffer.Append("<ZipCodeLookupRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
+		ZipCodeLookupTransaction.ResponseBuffer.Append("<ZipCodeLookupRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
 		
-		For AddressIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
-			If CityStateLookupRequestArray(AddressIndex).ValidityFlag Then
-				CityStateLookupTransaction.ResponseBuffer.Append("<Address ID=""" & AddressIndex & """>")
-				CityStateLookupTransaction.ResponseBuffer.Append("<FirmName>" & CityStateLookupRequestArray(AddressIndex).Company & "</FirmName>")
-				CityStateLookupTransaction.ResponseBuffer.Append("<Address1>" & CityStateLookupRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
-				CityStateLookupTransaction.ResponseBuffer.Append("<Address2>" & CityStateLookupRequestArray(AddressIndex).StreetAddress & "</Address2>")
-				CityStateLookupTransaction.ResponseBuffer.Append("<City>" & CityStateLookupRequestArray(AddressIndex).City & "</City>")
-				CityStateLookupTransaction.ResponseBuffer.Append("<State>" & CityStateLookupRequestArray(AddressIndex).State & "</State>")
-				CityStateLookupTransaction.ResponseBuffer.Append("</Address>")
+		For AddressIndex As Integer = 0 To UBound(ZipCodeLookupRequestArray)
+			If ZipCodeLookupRequestArray(AddressIndex).ValidityFlag Then
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address ID=""" & AddressIndex & """>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<FirmName>" & ZipCodeLookupRequestArray(AddressIndex).Company & "</FirmName>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address1>" & ZipCodeLookupRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address2>" & ZipCodeLookupRequestArray(AddressIndex).StreetAddress & "</Address2>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<City>" & ZipCodeLookupRequestArray(AddressIndex).City & "</City>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("<State>" & ZipCodeLookupRequestArray(AddressIndex).State & "</State>")
+				ZipCodeLookupTransaction.ResponseBuffer.Append("</Address>")
 			End If
 		Next
 		
-		CityStateLookupTransaction.ResponseBuffer.Append("</ZipCodeLookupRequest>")
+		ZipCodeLookupTransaction.ResponseBuffer.Append("</ZipCodeLookupRequest>")
 		
 	End Sub
 	
@@ -147,11 +147,11 @@ Friend Class ZipCodeLookupService
 				BuildRequestDocument(ZipCodeLookupTransaction, ZipCodeLookupRequestArray, USPSLicense, DLLValidationFlag)
 				ShippingHelpers.SendUspsRequest(ZipCodeLookupTransaction)
 				CheckUSPSError(ZipCodeLookupTransaction)
-				BuildCityStateResponse(ZipCodeLookupTransaction, Lookup, ZipCodeLookupRequestArray)
+				BuildZipCodeLookupResponse(ZipCodeLookupTransaction, Lookup, ZipCodeLookupRequestArray)
 			End If
 		End If
 		
-		' Also catches a parse failure flagged inside BuildCityStateResponse, in which case the
+		' Also catches a parse failure flagged inside BuildZipCodeLookupResponse, in which case the
 		' partly built response is replaced.
 		If ZipCodeLookupTransaction.IsError Then
 			BuildErrorResponse(ZipCodeLookupTransaction, Lookup, ZipCodeLookupRequestArray)
@@ -168,7 +168,7 @@ Friend Class ZipCodeLookupService
 	''' Walks response Address nodes in order, advancing only for valid slots, so it relies on USPS
 	''' returning them in request order. Unlike address verification, there is no alteration check.
 	''' </summary>
-	Private Sub BuildCityStateResponse(ByVal CityStateLookupTransaction As ResponseState, ByRef CityStateLookupResponse As USPSZipCodeLookupResponse, ByVal CityStateLookupRequestArray() As ZipCodeLookupRecord)
+	Private Sub BuildZipCodeLookupResponse(ByVal ZipCodeLookupTransaction As ResponseState, ByRef ZipCodeLookupResponse As USPSZipCodeLookupResponse, ByVal ZipCodeLookupRequestArray() As ZipCodeLookupRecord)
 		
 		
 		Dim USPSAddressArray As Xml.XmlNodeList
@@ -176,18 +176,18 @@ Friend Class ZipCodeLookupService
 		
 		Dim USPSAddressArrayIndex As Integer = 0
 		
-		If Not CityStateLookupTransaction.IsError Then
+		If Not ZipCodeLookupTransaction.IsError Then
 			
 			Try
-				CityStateLookupResponse = New USPSZipCodeLookupResponse
-				ReDim CityStateLookupResponse.Details(UBound(CityStateLookupRequestArray))
-				USPSAddressArray = CityStateLookupTransaction.XMLResponse.SelectNodes("//ZipCodeLookupResponse/Address")
+				ZipCodeLookupResponse = New USPSZipCodeLookupResponse
+				ReDim ZipCodeLookupResponse.Details(UBound(ZipCodeLookupRequestArray))
+				USPSAddressArray = ZipCodeLookupTransaction.XMLResponse.SelectNodes("//ZipCodeLookupResponse/Address")
 				
-				For USPSAddressIndex As Integer = 0 To UBound(CityStateLookupRequestArray)
-					CityStateLookupResponse.Details(USPSAddressIndex) = New ZipCodeLookupDetail
-					If Not (CityStateLookupRequestArray(USPSAddressIndex).ValidityFlag) Then
-						CityStateLookupResponse.Details(USPSAddressIndex).ErrorMessage = "INVALID ADDRESS INFORMATION"
-						CityStateLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
+				For USPSAddressIndex As Integer = 0 To UBound(ZipCodeLookupRequestArray)
+					ZipCodeLookupResponse.Details(USPSAddressIndex) = New ZipCodeLookupDetail
+					If Not (ZipCodeLookupRequestArray(USPSAddressIndex).ValidityFlag) Then
+						ZipCodeLookupResponse.Details(USPSAddressIndex).ErrorMessage = "INVALID ADDRESS INFORMATION"
+						ZipCodeLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
 					Else
 						
 						USPSAddressNode = USPSAddressArray(USPSAddressArrayIndex)
@@ -195,54 +195,54 @@ Friend Class ZipCodeLookupService
 						
 						' if there is an error -- grab the error -- keep the requested address -- continue
 						If USPSAddressNode.SelectNodes("./Error/Description").Count <> 0 Then
-							CityStateLookupResponse.Details(USPSAddressIndex).ErrorMessage = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Error/Description").InnerText)
-							CityStateLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
-							CityStateLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).City)
-							CityStateLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).Company)
-							CityStateLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).State)
-							CityStateLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).StreetAddress)
-							CityStateLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(CityStateLookupRequestArray(USPSAddressIndex).SuiteOrApartment)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).ErrorMessage = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Error/Description").InnerText)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).ProcessedSuccessfully = False
+							ZipCodeLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(ZipCodeLookupRequestArray(USPSAddressIndex).City)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(ZipCodeLookupRequestArray(USPSAddressIndex).Company)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(ZipCodeLookupRequestArray(USPSAddressIndex).State)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(ZipCodeLookupRequestArray(USPSAddressIndex).StreetAddress)
+							ZipCodeLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(ZipCodeLookupRequestArray(USPSAddressIndex).SuiteOrApartment)
 						Else
 							
 							If USPSAddressNode.SelectNodes("./FirmName").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./FirmName").InnerText)
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.Company = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./FirmName").InnerText)
 							End If
 							
 							If USPSAddressNode.SelectNodes("./Address1").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address1").InnerText)
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.SuiteOrApartment = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address1").InnerText)
 							End If
 							
 							If USPSAddressNode.SelectNodes("./Address2").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address2").InnerText)
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.StreetAddress = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./Address2").InnerText)
 							End If
 							
 							If USPSAddressNode.SelectNodes("./City").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./City").InnerText)
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.City = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./City").InnerText)
 							End If
 							
 							If USPSAddressNode.SelectNodes("./State").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./State").InnerText)
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.State = ShippingHelpers.UnescapeXml(USPSAddressNode.SelectSingleNode("./State").InnerText)
 							End If
 							
 							' Zip codes are copied without UnescapeXml.
 							If USPSAddressNode.SelectNodes("./Zip5").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.Zip5 = USPSAddressNode.SelectSingleNode("./Zip5").InnerText
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.Zip5 = USPSAddressNode.SelectSingleNode("./Zip5").InnerText
 							End If
 							
 							If USPSAddressNode.SelectNodes("./Zip4").Count <> 0 Then
-								CityStateLookupResponse.Details(USPSAddressIndex).Address.Zip4 = USPSAddressNode.SelectSingleNode("./Zip4").InnerText
+								ZipCodeLookupResponse.Details(USPSAddressIndex).Address.Zip4 = USPSAddressNode.SelectSingleNode("./Zip4").InnerText
 							End If
 						End If
 						
 					End If
 				Next
 				
-			Catch CityStateLookupException As Exception
+			Catch ZipCodeLookupException As Exception
 				
 				' Any exception while reading, such as a missing node, fails the whole transaction
 				' rather than one address.
-				CityStateLookupTransaction.IsError = True
-				CityStateLookupTransaction.TransactionErrorMessage = "ERROR EXTRACTING RESPONSE FROM USPS"
+				ZipCodeLookupTransaction.IsError = True
+				ZipCodeLookupTransaction.TransactionErrorMessage = "ERROR EXTRACTING RESPONSE FROM USPS"
 				
 			End Try
 			
@@ -252,7 +252,7 @@ Friend Class ZipCodeLookupService
 	
 	''' <summary>
 	''' Looks for an Error element at the document root. Per-address errors are handled in
-	''' BuildCityStateResponse. Skipped if sending already failed.
+	''' BuildZipCodeLookupResponse. Skipped if sending already failed.
 	''' </summary>
 	Private Sub CheckUSPSError(ByVal USPSTransaction As ResponseState)
 		
