@@ -165,7 +165,7 @@ Friend Class AddressValidationService
 				ShippingHelpers.SendUspsRequest(AddressValidationTransaction)
 				' Runs before the per-address parse, so a document-level Error element fails the
 				' whole transaction.
-				CheckUPSError(AddressValidationTransaction)
+				CheckUSPSError(AddressValidationTransaction)
 				BuildVerifyResponse(AddressValidationTransaction, Validate, AddressValidationRequestArray)
 			End If
 		End If
@@ -315,7 +315,7 @@ Friend Class AddressValidationService
 	''' request is reported. Per-address errors sit inside Address nodes and are handled in
 	''' BuildVerifyResponse. Does nothing if the transaction already failed while sending.
 	''' </summary>
-	Private Sub CheckUPSError(ByVal USPSTransaction As ResponseState)
+	Private Sub CheckUSPSError(ByVal USPSTransaction As ResponseState)
 		
 		If Not USPSTransaction.IsError Then
 			If USPSTransaction.XMLResponse.SelectNodes("./Error").Count <> 0 Then
