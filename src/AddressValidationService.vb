@@ -58,26 +58,26 @@ Friend Class AddressValidationService
 	Private Sub BuildRequestDocument(ByVal AddressValidationTransaction As ResponseState, ByVal AddressValidationRequestArray() As AddressRecord, ByVal USPSLicense As UspsCredentials, ByRef DLLValidationFlag As Boolean)
 		
 		If DLLValidationFlag Then
-			AddressValidationTransaction.ResponseBuffer.Append(USPS_DLL_VERIFY_STRING)
+			AddressValidationTransaction.RequestBuffer.Append(USPS_DLL_VERIFY_STRING)
 		Else
-			AddressValidationTransaction.ResponseBuffer.Append(USPS_VERIFY_STRING)
+			AddressValidationTransaction.RequestBuffer.Append(USPS_VERIFY_STRING)
 		End If
-		AddressValidationTransaction.ResponseBuffer.Append("<AddressValidateRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
+		AddressValidationTransaction.RequestBuffer.Append("<AddressValidateRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
 		
 		For AddressIndex As Integer = 0 To UBound(AddressValidationRequestArray)
 			If AddressValidationRequestArray(AddressIndex).ValidityFlag Then
-				AddressValidationTransaction.ResponseBuffer.Append("<Address ID=""" & AddressIndex & """>")
-				AddressValidationTransaction.ResponseBuffer.Append("<FirmName>" & AddressValidationRequestArray(AddressIndex).Company & "</FirmName>")
-				AddressValidationTransaction.ResponseBuffer.Append("<Address1>" & AddressValidationRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
-				AddressValidationTransaction.ResponseBuffer.Append("<Address2>" & AddressValidationRequestArray(AddressIndex).StreetAddress & "</Address2>")
-				AddressValidationTransaction.ResponseBuffer.Append("<City>" & AddressValidationRequestArray(AddressIndex).City & "</City>")
-				AddressValidationTransaction.ResponseBuffer.Append("<State>" & AddressValidationRequestArray(AddressIndex).State & "</State>")
-				AddressValidationTransaction.ResponseBuffer.Append("<Zip5>" & AddressValidationRequestArray(AddressIndex).Zip5 & "</Zip5>")
-				AddressValidationTransaction.ResponseBuffer.Append("<Zip4>" & AddressValidationRequestArray(AddressIndex).Zip4 & "</Zip4>")
-				AddressValidationTransaction.ResponseBuffer.Append("</Address>")
+				AddressValidationTransaction.RequestBuffer.Append("<Address ID=""" & AddressIndex & """>")
+				AddressValidationTransaction.RequestBuffer.Append("<FirmName>" & AddressValidationRequestArray(AddressIndex).Company & "</FirmName>")
+				AddressValidationTransaction.RequestBuffer.Append("<Address1>" & AddressValidationRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
+				AddressValidationTransaction.RequestBuffer.Append("<Address2>" & AddressValidationRequestArray(AddressIndex).StreetAddress & "</Address2>")
+				AddressValidationTransaction.RequestBuffer.Append("<City>" & AddressValidationRequestArray(AddressIndex).City & "</City>")
+				AddressValidationTransaction.RequestBuffer.Append("<State>" & AddressValidationRequestArray(AddressIndex).State & "</State>")
+				AddressValidationTransaction.RequestBuffer.Append("<Zip5>" & AddressValidationRequestArray(AddressIndex).Zip5 & "</Zip5>")
+				AddressValidationTransaction.RequestBuffer.Append("<Zip4>" & AddressValidationRequestArray(AddressIndex).Zip4 & "</Zip4>")
+				AddressValidationTransaction.RequestBuffer.Append("</Address>")
 			End If
 		Next
-		AddressValidationTransaction.ResponseBuffer.Append("</AddressValidateRequest>")
+		AddressValidationTransaction.RequestBuffer.Append("</AddressValidateRequest>")
 		
 	End Sub
 	
@@ -182,7 +182,7 @@ Friend Class AddressValidationService
 		
 		' RequestXml is the whole buffer, endpoint URL included, and it is filled in on error
 		' paths too.
-		Validate.RequestXml = AddressValidationTransaction.ResponseBuffer.ToString
+		Validate.RequestXml = AddressValidationTransaction.RequestBuffer.ToString
 		Validate.ResponseXml = AddressValidationTransaction.XMLResponse.OuterXml
 		
 	End Function

@@ -151,7 +151,7 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
         End If
 
         ' Holds the full request URL including the XML, not only the XML.
-        CSR.RequestXml = wr.ResponseBuffer.ToString
+        CSR.RequestXml = wr.RequestBuffer.ToString
         CSR.ResponseXml = wr.XMLResponse.OuterXml
 
         Return CSR
@@ -275,13 +275,13 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
     ByVal UC As UspsCredentials, ByVal sArrayOfZip() As String, ByVal bUseTest As Boolean)
 
         If bUseTest Then
-            wa.ResponseBuffer.Append(US_CITY_STATE_LOOKUP_TEST_URL)
+            wa.RequestBuffer.Append(US_CITY_STATE_LOOKUP_TEST_URL)
         Else
-            wa.ResponseBuffer.Append(US_CITY_STATE_LOOKUP_PRODUCTION_URL)
+            wa.RequestBuffer.Append(US_CITY_STATE_LOOKUP_PRODUCTION_URL)
         End If
 
 
-        wa.ResponseBuffer.Append("<CityStateLookupRequest USERID=""" & UC.USPSUserID & """>" & vbCrLf)
+        wa.RequestBuffer.Append("<CityStateLookupRequest USERID=""" & UC.USPSUserID & """>" & vbCrLf)
 
 
         For iCount As Integer = 0 To sArrayOfZip.Length - 1
@@ -289,14 +289,14 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
             ' The ID attribute is the entry's position in the submitted array. Empty entries are
             ' left out, as ProcessXMLCityStateLookup gives them no response node.
             If sArrayOfZip(iCount) <> "" Then
-                wa.ResponseBuffer.Append("<ZipCode ID=""" & CStr(iCount) & """>")
-                wa.ResponseBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
-                wa.ResponseBuffer.Append("</ZipCode>")
+                wa.RequestBuffer.Append("<ZipCode ID=""" & CStr(iCount) & """>")
+                wa.RequestBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
+                wa.RequestBuffer.Append("</ZipCode>")
             End If
 
         Next
 
-        wa.ResponseBuffer.Append("</CityStateLookupRequest>")
+        wa.RequestBuffer.Append("</CityStateLookupRequest>")
 
     End Sub
 

@@ -1,19 +1,18 @@
 Imports System.Xml
 
 ''' <summary>
-''' Holds the outcome of one service call: the raw response text, the parsed XML, an error flag, and
-''' the error code and message.
+''' Holds the state of one service call: the request text, the parsed XML response, an error flag,
+''' and the error code and message.
 ''' </summary>
 Friend Class ResponseState
-    Private _StrBuilder As System.Text.StringBuilder
+    Private _RequestBuffer As System.Text.StringBuilder
     Private _IsError As Boolean
     Private _XMLResponse As XmlDocument
     Private _TransactionErrorMessage As String
     Private _TransactionErrorCode As String
     Public Sub New()
         _IsError = False
-        _StrBuilder = New System.Text.StringBuilder()
-        _IsError = False
+        _RequestBuffer = New System.Text.StringBuilder()
         _XMLResponse = New XmlDocument()
         _TransactionErrorMessage = ""
         _TransactionErrorCode = ""
@@ -62,14 +61,14 @@ Friend Class ResponseState
             End If
         End Set
     End Property
-    Public Property ResponseBuffer() As System.Text.StringBuilder
+    Public Property RequestBuffer() As System.Text.StringBuilder
         Get
-            Return _StrBuilder
+            Return _RequestBuffer
         End Get
         Set(ByVal Value As System.Text.StringBuilder)
             ' Unlike the other setters, this one stores Nothing as given, so the getter can return
             ' Nothing.
-            _StrBuilder = Value
+            _RequestBuffer = Value
         End Set
     End Property
 End Class

@@ -148,7 +148,7 @@ Module ShippingHelpers
 #Region "UPS/DHL Related Functions"
 
     ''' <summary>
-    ''' Sends a GET request. ResponseBuffer must already hold the whole URL, with the XML query
+    ''' Sends a GET request. RequestBuffer must already hold the whole URL, with the XML query
     ''' appended. Nothing is sent if the transaction has already failed.
     ''' </summary>
     Friend Sub SendUspsRequest(ByVal wrCurrentTransaction As ResponseState)
@@ -163,7 +163,7 @@ Module ShippingHelpers
             '---execute USPS request
             Try
 
-                httpWR = WebRequest.Create(wrCurrentTransaction.ResponseBuffer.ToString)
+                httpWR = WebRequest.Create(wrCurrentTransaction.RequestBuffer.ToString)
 
                 '---set timeout
                 httpWR.Timeout = TimeoutMilliseconds
@@ -223,7 +223,7 @@ Module ShippingHelpers
     End Sub
 
     ''' <summary>
-    ''' Posts ResponseBuffer as a form-encoded body to sURL. Timeout, proxy and error handling match
+    ''' Posts RequestBuffer as a form-encoded body to sURL. Timeout, proxy and error handling match
     ''' SendUspsRequest.
     ''' </summary>
     Friend Sub PostUpsRequest(ByVal wrCurrentTransaction As ResponseState, ByVal sURL As String)
@@ -248,7 +248,7 @@ Module ShippingHelpers
 
                 '---set the length of the message
                 'body that will be sent           
-                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.ResponseBuffer.ToString)
+                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.RequestBuffer.ToString)
                 httpWR.ContentType = "application/x-www-form-urlencoded"
 
                 '---set proxy settings
@@ -278,7 +278,7 @@ Module ShippingHelpers
                 SW = New StreamWriter(httpWR.GetRequestStream)
                 ' The writer must be closed before GetResponse so the whole body is sent first.
                 Try
-                    SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
+                    SW.Write(wrCurrentTransaction.RequestBuffer.ToString)
                 Finally
                     SW.Close()
                 End Try
@@ -331,7 +331,7 @@ Module ShippingHelpers
 
                 '---set the length of the message
                 'body that will be sent           
-                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.ResponseBuffer.ToString)
+                httpWR.ContentLength = System.Text.Encoding.UTF8.GetByteCount(wrCurrentTransaction.RequestBuffer.ToString)
                 httpWR.ContentType = "application/x-www-form-urlencoded"
 
                 '---set proxy settings
@@ -360,7 +360,7 @@ Module ShippingHelpers
                 'stream
                 SW = New StreamWriter(httpWR.GetRequestStream)
                 Try
-                    SW.Write(wrCurrentTransaction.ResponseBuffer.ToString)
+                    SW.Write(wrCurrentTransaction.RequestBuffer.ToString)
                 Finally
                     SW.Close()
                 End Try

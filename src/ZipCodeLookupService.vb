@@ -47,27 +47,27 @@ Friend Class ZipCodeLookupService
 		
 		
 		If DLLValidationFlag Then
-			ZipCodeLookupTransaction.ResponseBuffer.Append(USPS_DLL_ZIPLOOKUP_STRING)
+			ZipCodeLookupTransaction.RequestBuffer.Append(USPS_DLL_ZIPLOOKUP_STRING)
 		Else
-			ZipCodeLookupTransaction.ResponseBuffer.Append(USPS_ZIPLOOKUP_STRING)
+			ZipCodeLookupTransaction.RequestBuffer.Append(USPS_ZIPLOOKUP_STRING)
 		End If
 		' No Zip5 or Zip4 elements are sent, unlike the Verify request. Address IDs are request
 		' indexes, so invalid slots leave gaps.
-		ZipCodeLookupTransaction.ResponseBuffer.Append("<ZipCodeLookupRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
+		ZipCodeLookupTransaction.RequestBuffer.Append("<ZipCodeLookupRequest USERID=""" & USPSLicense.USPSUserID & """>" & vbCrLf)
 		
 		For AddressIndex As Integer = 0 To UBound(ZipCodeLookupRequestArray)
 			If ZipCodeLookupRequestArray(AddressIndex).ValidityFlag Then
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address ID=""" & AddressIndex & """>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<FirmName>" & ZipCodeLookupRequestArray(AddressIndex).Company & "</FirmName>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address1>" & ZipCodeLookupRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<Address2>" & ZipCodeLookupRequestArray(AddressIndex).StreetAddress & "</Address2>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<City>" & ZipCodeLookupRequestArray(AddressIndex).City & "</City>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("<State>" & ZipCodeLookupRequestArray(AddressIndex).State & "</State>")
-				ZipCodeLookupTransaction.ResponseBuffer.Append("</Address>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<Address ID=""" & AddressIndex & """>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<FirmName>" & ZipCodeLookupRequestArray(AddressIndex).Company & "</FirmName>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<Address1>" & ZipCodeLookupRequestArray(AddressIndex).SuiteOrApartment & "</Address1>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<Address2>" & ZipCodeLookupRequestArray(AddressIndex).StreetAddress & "</Address2>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<City>" & ZipCodeLookupRequestArray(AddressIndex).City & "</City>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("<State>" & ZipCodeLookupRequestArray(AddressIndex).State & "</State>")
+				ZipCodeLookupTransaction.RequestBuffer.Append("</Address>")
 			End If
 		Next
 		
-		ZipCodeLookupTransaction.ResponseBuffer.Append("</ZipCodeLookupRequest>")
+		ZipCodeLookupTransaction.RequestBuffer.Append("</ZipCodeLookupRequest>")
 		
 	End Sub
 	
@@ -160,7 +160,7 @@ Friend Class ZipCodeLookupService
 			Lookup.Successful = True
 		End If
 		
-		Lookup.RequestXml = ZipCodeLookupTransaction.ResponseBuffer.ToString
+		Lookup.RequestXml = ZipCodeLookupTransaction.RequestBuffer.ToString
 		Lookup.ResponseXml = ZipCodeLookupTransaction.XMLResponse.OuterXml
 		
 	End Function
