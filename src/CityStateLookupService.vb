@@ -111,13 +111,13 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
     Friend Function LookupCityState( _
     ByVal sArrayOfZip() As String, _
     ByVal UC As UspsCredentials, _
-    ByVal wa As UnlockManager, _
+    ByVal SessionObject As UnlockManager, _
     ByVal bUseTest As Boolean) As USPSCityStateLookupResponse
 
         Dim CSR As USPSCityStateLookupResponse
         Dim wr As New ResponseState
 
-        wa.CheckExpiry()
+        SessionObject.CheckExpiry()
 
         If Not ValidateZipCodeArray(sArrayOfZip) Then
 
@@ -128,7 +128,7 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
 
             If Not UC.ValidateUserId(wr.TransactionErrorMessage) Then
                 wr.IsError = True
-            ElseIf Not wa.IsDLLUnlocked Then
+            ElseIf Not SessionObject.IsDLLUnlocked Then
                 wr.IsError = True
                 wr.TransactionErrorMessage = "DLL HAS NOT BEEN UNLOCKED"
             Else
@@ -251,12 +251,12 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
     ''' <summary>
     ''' Replaces any partly filled CSR, so details parsed before a failure are discarded.
     ''' </summary>
-    Private Sub AddAllRecordsAsBad(ByVal wa As ResponseState, _
+    Private Sub AddAllRecordsAsBad(ByVal wr As ResponseState, _
         ByRef CSR As USPSCityStateLookupResponse, _
         ByVal sArrayOfZip() As String)
 
         CSR = New USPSCityStateLookupResponse
-        CSR.ErrorMessage = wa.TransactionErrorMessage
+        CSR.ErrorMessage = wr.TransactionErrorMessage
 
         If sArrayOfZip.Length <> 0 Then
             ReDim CSR.Details(sArrayOfZip.Length - 1)
@@ -271,17 +271,17 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
 
     End Sub
 
-    Private Sub BuildXMLRequestDoc(ByVal wa As ResponseState, _
+    Private Sub BuildXMLRequestDoc(ByVal wr As ResponseState, _
     ByVal UC As UspsCredentials, ByVal sArrayOfZip() As String, ByVal bUseTest As Boolean)
 
         If bUseTest Then
-            wa.RequestBuffer.Append(US_CITY_STATE_LOOKUP_TEST_URL)
+            wr.RequestBuffer.Append(US_CITY_STATE_LOOKUP_TEST_URL)
         Else
-            wa.RequestBuffer.Append(US_CITY_STATE_LOOKUP_PRODUCTION_URL)
+            wr.RequestBuffer.Append(US_CITY_STATE_LOOKUP_PRODUCTION_URL)
         End If
 
 
-        wa.RequestBuffer.Append("<CityStateLookupRequest USERID=""" & UC.USPSUserID & """>" & vbCrLf)
+        wr.RequestBuffer.Append("<CityStateLookupRequest USERID=""" & UC.USPSUserID & """>" & vbCrLf)
 
 
         For iCount As Integer = 0 To sArrayOfZip.Length - 1
@@ -289,14 +289,14 @@ Friend Class CityStateLookupService 'used to validate all US city and state info
             ' The ID attribute is the entry's position in the submitted array. Empty entries are
             ' left out, as ProcessXMLCityStateLookup gives them no response node.
             If sArrayOfZip(iCount) <> "" Then
-                wa.RequestBuffer.Append("<ZipCode ID=""" & CStr(iCount) & """>")
-                wa.RequestBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
-                wa.RequestBuffer.Append("</ZipCode>")
+                wr.RequestBuffer.Append("<ZipCode ID=""" & iCount & """>")
+                wr.RequestBuffer.Append("<Zip5>" & sArrayOfZip(iCount) & "</Zip5>")
+                wr.RequestBuffer.Append("</ZipCode>")
             End If
 
         Next
 
-        wa.RequestBuffer.Append("</CityStateLookupRequest>")
+        wr.RequestBuffer.Append("</CityStateLookupRequest>")
 
     End Sub
 
