@@ -28,18 +28,18 @@ Public Class AddressRecord
     ''' </summary>
     Friend Function CopyRecord() As AddressRecord
 
-        Dim G As New AddressRecord
+        Dim RecordCopy As New AddressRecord
 
-        G._sStreetAddress = _sStreetAddress
-        G._sSuiteOrApartment = _sSuiteOrApartment
-        G._sCity = _sCity
-        G._sState = _sState
-        G._sZip5 = _sZip5
-        G._sZip4 = _sZip4
-        G._sCompany = _sCompany
-        G.IsValid = IsValid
+        RecordCopy._sStreetAddress = _sStreetAddress
+        RecordCopy._sSuiteOrApartment = _sSuiteOrApartment
+        RecordCopy._sCity = _sCity
+        RecordCopy._sState = _sState
+        RecordCopy._sZip5 = _sZip5
+        RecordCopy._sZip4 = _sZip4
+        RecordCopy._sCompany = _sCompany
+        RecordCopy.IsValid = IsValid
 
-        Return G
+        Return RecordCopy
 
     End Function
 
